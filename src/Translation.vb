@@ -176,7 +176,7 @@ Public Class Translation
             ' Version code 0 means no Word was found, 1 selects the Word9 interop, 3 also skips
             ' file validation, and any other value uses the current interop; it is read on every
             ' call even though only the .docx branch uses it.
-            wordVersion = iCheck_Office_Version_Installed("\Word.Application\CurVer")
+            wordVersion = iCheck_Office_Version_Installed("Word.Application\CurVer")
 
             '' Default is rtf file
             ext = ".rtf"
