@@ -68,6 +68,13 @@ Public Class TranslationTests
     End Sub
 
     <Fact>
+    Public Sub TranslateStringField_ReportsANullText()
+        Dim found = 0, translated = 0
+        Assert.Equal("", Run(Function() _translation.TranslateStringField(Nothing, _terms, _replacements, found, translated)))
+        Assert.Equal("Error in TranslateStringField", _caption)
+    End Sub
+
+    <Fact>
     Public Sub TranslateRTFBinaryField_TranslatesAnRtfFileInPlace()
         Dim found = 0, translated = 0
         Dim translatedFile = Run(Function() _translation.TranslateRTFBinaryField(Row("sample.rtf", "sample.rtf"), "Document", _terms, _replacements, found, translated))
@@ -102,6 +109,7 @@ Public Class TranslationTests
 
     <Fact>
     Public Sub TranslateRTFBinaryField_ReportsAMissingWord()
+        SetWordVersion(Nothing)
         Dim found = 0, translated = 0
         Assert.Equal("", Run(Function() _translation.TranslateRTFBinaryField(Row("sample.docx", "sample.docx"), "Document", _terms, _replacements, found, translated)))
         Assert.Equal("Error in TranslateRTFBinaryField", _caption)
