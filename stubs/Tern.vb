@@ -9,8 +9,7 @@ Namespace SubSystems.TE
         ''' <summary>Output format of Data and SaveTerFile: 2 is RTF, 0 plain text.</summary>
         Private _outputFormat As Integer
 
-        ''' <summary>Display flags and status bar setting; RichTextBox has no like of them.</summary>
-        Private _flags As Integer
+        ''' <summary>Status bar setting; RichTextBox has no status bar.</summary>
         Public Property ShowStatusBar As Boolean
 
         ''' <summary>Loads RTF or plain text, replacing the document; reads it in the output format.</summary>
@@ -59,8 +58,8 @@ Namespace SubSystems.TE
             ZoomFactor = percent / 100.0F
         End Sub
 
+        ''' <summary>Editor display flags; RichTextBox has no like of them.</summary>
         Public Sub TerSetFlags2(turnOn As Boolean, flags As Integer)
-            _flags = If(turnOn, _flags Or flags, _flags And Not flags)
         End Sub
 
         ''' <summary>Editor commands such as view modes; RichTextBox has no like of them.</summary>
