@@ -11,8 +11,9 @@ Module Program
         Dim searchList As New ArrayList
         Dim replaceList As New ArrayList
         For Each pair In args.Skip(1)
-            searchList.Add(pair.Substring(0, pair.IndexOf("="c)))
-            replaceList.Add(pair.Substring(pair.IndexOf("="c) + 1))
+            Dim parts = pair.Split({"="c}, 2)
+            searchList.Add(parts(0))
+            replaceList.Add(parts(1))
         Next
 
         ' As Word's installer would, tell which Word version is installed.
