@@ -98,9 +98,9 @@ Public Class Translation
                 lngSearchResult = 0
                 Do
 
-                    ' The first search starts at position 0 and later ones start one past the
-                    ' previous match. Example: "cat" found at 10 is replaced over positions 10 to
-                    ' 12, and the next search starts at 11.
+                    ' The first search starts at position 0 and later ones start just past the
+                    ' inserted replacement. Example: "cat" found at 10 is replaced over positions
+                    ' 10 to 12 by "dog", and the next search starts at 13.
                     If blnInitialSearch Then
                         'Find the first occurrence
                         blnInitialSearch = False
@@ -108,7 +108,7 @@ Public Class Translation
 
 
                     Else
-                        lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(intCount).ToString(), "", intSearchOptions, lngSearchResult + 1, 0)
+                        lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(intCount).ToString(), "", intSearchOptions, lngSearchResult + repArrayList(intCount).ToString().Length, 0)
 
                     End If
                     ' A result below zero means this term has no further match and ends its loop.
@@ -224,7 +224,7 @@ Public Class Translation
 
 
                         Else
-                            lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(idxSub).ToString(), "", intSearchOptions, lngSearchResult + 1, 0)
+                            lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(idxSub).ToString(), "", intSearchOptions, lngSearchResult + repArrayList(idxSub).ToString().Length, 0)
 
                         End If
                         If lngSearchResult > -1 Then
@@ -386,8 +386,8 @@ Public Class Translation
     ''' <summary>
     ''' Reads the default value of the given key under HKEY_CLASSES_ROOT and maps its ending to a
     ''' code: 1, 2 or 3, or 0 when the key is missing, nothing matches or reading fails. Patterns
-    ''' are tried in order and the first match wins. A value ending in 9 gives 1; one ending in 14
-    ''' ends in 4, which only the last pattern accepts, so it gives 3.
+    ''' are tried in order and the first match wins. A value ending in 8 or 9 (so also 18 or 19)
+    ''' gives 1, one ending in 10 to 12 gives 2, and one ending in 14 to 17 gives 3.
     ''' </summary>
     Public Function iCheck_Office_Version_Installed(ByVal subKeyStr As String) As Integer
 
@@ -395,8 +395,8 @@ Public Class Translation
         Dim regEntryName As String = String.Empty ' Name of the default value
         Dim regValue As String = String.Empty ' Value of the default value
         Dim word9Pattern As String = "[8-9]$"
-        Dim word10Pattern As String = "[10-12]$"
-        Dim word14Pattern As String = "[14]$"
+        Dim word10Pattern As String = "1[0-2]$"
+        Dim word14Pattern As String = "1[4-9]$"
 
         iCheck_Office_Version_Installed = 0
         Try
@@ -456,7 +456,8 @@ Public Class Translation
 
             vWbook = New SpreadsheetGear.Windows.Forms.WorkbookView
 
-            ' The view's lock is held for all workbook access below and released in Finally.
+            ' The view's lock is held for all workbook access below; Finally releases it and disposes the
+            ' view.
             vWbook.GetLock()
 
             wBook = Factory.GetWorkbook(strTemp, System.Globalization.CultureInfo.CurrentCulture)
@@ -508,6 +509,7 @@ Public Class Translation
             Return String.Empty
         Finally
             vWbook.ReleaseLock()
+            vWbook.Dispose()
         End Try
 
     End Function
@@ -518,7 +520,7 @@ Public Class Translation
         Dim lngUpper As Long
         Dim fileId As String
         Dim strTemp As String
-        Dim objBinaryWriter As FileStream
+        Dim objBinaryWriter As FileStream = Nothing
 
         Try
             ' The cast fails for a null or non-binary field, and the catch then returns an empty
@@ -539,7 +541,9 @@ Public Class Translation
 
             Return strTemp
         Catch ex As Exception
-            ' Any failure yields an empty path, which callers receive instead of a file name.
+            ' Any failure closes the file and yields an empty path, which callers receive instead of
+            ' a file name.
+            If Not objBinaryWriter Is Nothing Then objBinaryWriter.Close()
             Return String.Empty
         End Try
 

@@ -50,6 +50,13 @@ Public Class TranslationTests
         End Using
     End Function
 
+    ''' <summary>Runs a call on another thread and fails if it has not returned within 30 seconds.</summary>
+    Private Shared Function Finishes(Of T)(translate As Func(Of T)) As T
+        Dim running = Task.Run(translate)
+        Assert.True(running.Wait(30000), "The call did not return.")
+        Return running.Result
+    End Function
+
     <Fact>
     Public Sub TranslateStringField_ReplacesEveryMatchAndAddsToTheCounters()
         Dim found = 5, translated = 7
@@ -57,6 +64,9 @@ Public Class TranslationTests
         Assert.Equal("The dog sat on the rug by the dog.", result)
         Assert.Equal(8, found)
         Assert.Equal(10, translated)
+        ' A replacement that holds its own term is not searched again.
+        Assert.Equal("A black cat and a black cat.", Finishes(Function() _translation.TranslateStringField("A cat and a cat.", New ArrayList From {"cat"}, New ArrayList From {"black cat"}, found, translated)))
+        Assert.Equal(10, found)
     End Sub
 
     <Fact>
@@ -83,6 +93,12 @@ Public Class TranslationTests
         End Using
         Assert.Equal(4, found)
         Assert.Equal(4, translated)
+        ' A replacement that holds its own term is not searched again.
+        translatedFile = Finishes(Function() _translation.TranslateRTFBinaryField(Row("sample.rtf", "sample.rtf"), "Document", New ArrayList From {"cat"}, New ArrayList From {"black cat"}, found, translated))
+        Using box As New RichTextBox With {.Rtf = File.ReadAllText(translatedFile)}
+            Assert.Equal("The black cat sat on the mat." & vbLf & "A black black cat, a red mat.", box.Text.Trim())
+        End Using
+        Assert.Equal(6, found)
     End Sub
 
     <Fact>
@@ -117,7 +133,7 @@ Public Class TranslationTests
 
     <Fact>
     Public Sub iCheck_Office_Version_Installed_MapsTheVersionsEnding()
-        For Each expected In {("Word.Application.9", 1), ("Word.Application.12", 2), ("Word.Application.14", 3), ("Word.Application.16", 0), (Nothing, 0)}
+        For Each expected In {("Word.Application.9", 1), ("Word.Application.12", 2), ("Word.Application.14", 3), ("Word.Application.16", 3), (Nothing, 0)}
             SetWordVersion(expected.Item1)
             Assert.Equal(expected.Item2, Run(Function() _translation.iCheck_Office_Version_Installed(WordKey)))
         Next
