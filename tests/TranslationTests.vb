@@ -133,7 +133,7 @@ Public Class TranslationTests
 
     <Fact>
     Public Sub iCheck_Office_Version_Installed_MapsTheVersionsEnding()
-        For Each expected In {("Word.Application.9", 1), ("Word.Application.12", 2), ("Word.Application.14", 3), ("Word.Application.16", 3), (Nothing, 0)}
+        For Each expected In {("Word.Application.9", 1), ("Word.Application.12", 2), ("Word.Application.14", 3), ("Word.Application.16", 3), ("Word.Application.7", 0), (Nothing, 0)}
             SetWordVersion(expected.Item1)
             Assert.Equal(expected.Item2, Run(Function() _translation.iCheck_Office_Version_Installed(WordKey)))
         Next
