@@ -407,7 +407,7 @@ Public Class Translation
                 Exit Function
             End If
             ' An empty name reads the key's default value.
-            regValue = (ActiveRegKey.GetValue(regEntryName))
+            regValue = ActiveRegKey.GetValue(regEntryName)
             ' Search to see what version is installed 
             If Regex.IsMatch(regValue, word9Pattern) Then
                 iCheck_Office_Version_Installed = 1
@@ -471,8 +471,6 @@ Public Class Translation
                 ' sheet; two terms and three sheets give six calls.
                 For iSheetIndex As Integer = 0 To vWbook.ActiveWorkbook.Worksheets.Count - 1
                     Dim vWksht As IWorksheet = vWbook.ActiveWorkbook.Worksheets(iSheetIndex)
-
-                    Dim vSheetName As String = vWksht.Name
 
                     ' Protected sheets are unlocked with the fixed password before replacing,
                     ' since Replace edits their cells.

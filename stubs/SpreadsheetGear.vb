@@ -70,12 +70,6 @@ Namespace SpreadsheetGear
             _sheet = sheet
         End Sub
 
-        Public ReadOnly Property Name As String
-            Get
-                Return _sheet.SheetName
-            End Get
-        End Property
-
         Public ReadOnly Property ProtectContents As Boolean
             Get
                 Return _sheet.Protect
