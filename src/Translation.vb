@@ -164,9 +164,6 @@ Public Class Translation
         Dim Idx As Integer
         Dim idxSub As Integer
         Dim ext As String
-        Dim searchText As String
-        Dim replaceText As String
-        Dim idx2 As Integer
 
         Try
             ' Clears the shared editor so text from a previous string translation is not carried
@@ -312,16 +309,16 @@ Public Class Translation
                     isOpenFile = True
                     ' Same per-term replace-all and space collapsing as the Word9 branch, through
                     ' the current interop.
-                    For idx2 = 0 To srchArrayList.Count - 1
+                    For Idx = 0 To srchArrayList.Count - 1
 
-                        searchText = srchArrayList(idx2).ToString
-                        replaceText = repArrayList(idx2).ToString
+                        searchString = srchArrayList(Idx).ToString
+                        replaceString = repArrayList(Idx).ToString
 
 
                         With WordDoc.Content.Find()
                             ' Replace all occurrences of the search string.
 
-                            .Execute(searchText, , , , , , , , , replaceText, Microsoft.Office.Interop.Word.WdReplace.wdReplaceAll)
+                            .Execute(searchString, , , , , , , , , replaceString, Microsoft.Office.Interop.Word.WdReplace.wdReplaceAll)
                         End With
 
                         While WordDoc.Content.Find.Execute("  ", , , , , , , Microsoft.Office.Interop.Word.WdFindWrap.wdFindContinue)
