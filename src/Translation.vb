@@ -162,7 +162,6 @@ Public Class Translation
         Dim replaceString As String
         Dim searchString As String
         Dim Idx As Integer
-        Dim idxSub As Integer
         Dim ext As String
 
         Try
@@ -208,7 +207,7 @@ Public Class Translation
 
                 ' Same match-by-match loop as TranslateStringField, applied to the loaded file
                 ' instead of a string.
-                For idxSub = 0 To srchArrayList.Count - 1
+                For Idx = 0 To srchArrayList.Count - 1
 
                     blnInitialSearch = True
                     lngSearchResult = 0
@@ -217,18 +216,18 @@ Public Class Translation
                         If blnInitialSearch Then
                             'Find the first occurrence
                             blnInitialSearch = False
-                            lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(idxSub).ToString(), "", intSearchOptions, lngSearchResult, 0)
+                            lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(Idx).ToString(), "", intSearchOptions, lngSearchResult, 0)
 
 
                         Else
-                            lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(idxSub).ToString(), "", intSearchOptions, lngSearchResult + repArrayList(idxSub).ToString().Length, 0)
+                            lngSearchResult = _tempTern.TerSearchReplace2(srchArrayList(Idx).ToString(), "", intSearchOptions, lngSearchResult + repArrayList(Idx).ToString().Length, 0)
 
                         End If
                         If lngSearchResult > -1 Then
                             noOfFound = noOfFound + 1
 
                             'Replace the word
-                            _tempTern.TerSearchReplace2("", repArrayList(idxSub).ToString(), 4, lngSearchResult, lngSearchResult + srchArrayList(idxSub).ToString().Length - 1)
+                            _tempTern.TerSearchReplace2("", repArrayList(Idx).ToString(), 4, lngSearchResult, lngSearchResult + srchArrayList(Idx).ToString().Length - 1)
                             noOfTranslated = noOfTranslated + 1
 
                             'We have a match so continue looking
