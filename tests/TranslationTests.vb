@@ -1,4 +1,4 @@
-''' <summary>Tests of Translation's jobs, called as a calling program calls them, on the example's samples.</summary>
+''' <summary>Tests of Translation's public functions, called as a calling program calls them, on the example's samples.</summary>
 Public Class TranslationTests
     Implements IDisposable
 
